@@ -87,7 +87,7 @@ Public Class PLine
             Dim col As Color = value.Color
             Dim endcap As Boolean = value.endcap
             Dim newpen As Pen = FrmLinePenDialog.Execute(pen, col, endcap)
-            value.endcap = endcap
+            value.EndCap = If(endcap, LineCap.ArrowAnchor, LineCap.Flat)
             value.Color = col
             value.Width = pen
             value = newpen
