@@ -457,6 +457,49 @@ Public Class PLine
 
 #End Region
 
+#Region " Mouse "
+
+    Private Sub PLine_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+
+        If IsDoubleClick() Then
+            Return
+        ElseIf e.Button = MouseButtons.Left And mode = Operation_Mode.Resize Then
+            ' The left click that ends resizing restores the mode from before mnuResize_Click.
+            tmrResize.Stop()
+            mode = m_prevModes.Pop()
+            Refresh()
+        ElseIf e.Button = MouseButtons.Left And mode = Operation_Mode.Edit_Points Then
+            ' Appends the point and the region of its segment from the previous point.
+            ReDim Preserve m_points(m_points.Length)
+            m_points(m_points.Length - 1) = e.Location
+            ReDim Preserve m_regions(m_points.Length - 2)
+            m_regions(m_points.Length - 2) = DrawSegment(m_points(m_points.Length - 2), e.Location)
+
+            Dim reg As New Region(Rectangle.Empty)
+            For Each segment As Region In m_regions
+                If Not segment Is Nothing Then reg.Union(segment)
+            Next
+            Me.Region = reg
+            Refresh()
+        ElseIf e.Button = MouseButtons.Left Then
+            m_LeftMouseDownPos = e.Location
+            If TypeOf Parent Is PCanvas Then
+                If mode <> Operation_Mode.Normal Then
+                    DoDragDrop(Me, DragDropEffects.Move)
+                End If
+            Else
+                DoDragDrop(Me, DragDropEffects.Copy)
+            End If
+        End If
+    End Sub
+
+    Private Sub PLine_Resize(ByVal sender As Object, ByVal e As EventArgs)
+        Refresh()
+        RaiseEvent ChangesMakeOnControl(Me, e)
+    End Sub
+
+#End Region
+
 #Region "TrackMouse"
 
     Private TrackReg As Region
