@@ -617,7 +617,8 @@ Public Class PLine
 
         Dim vLines As Point() = {topLeft, bottomLeft, bottomRight, topRight}
 
-        Dim types As Byte() = {1, 1, 1, 1}
+        ' One closed figure: the start point, three line points, the last closing the band.
+        Dim types As Byte() = {0, 1, 1, 129}
 
         Dim path As New GraphicsPath(vLines, types)
 
