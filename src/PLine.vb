@@ -87,7 +87,7 @@ Public Class PLine
             Dim col As Color = value.Color
             Dim endcap As Boolean = value.endcap
             Dim newpen As Pen = FrmLinePenDialog.Execute(pen, col, endcap)
-            value.EndCap = If(endcap, LineCap.ArrowAnchor, LineCap.Flat)
+            newpen.EndCap = If(endcap, LineCap.ArrowAnchor, LineCap.Flat)
             value.Color = col
             value.Width = pen
             value = newpen
@@ -412,6 +412,7 @@ Public Class PLine
         m_pen.Width = CInt(frmLn.cmbWidth.Text)
         m_pen.Color = frmLn.txtColor.BackColor
         m_showArrowAnchor = frmLn.chkShowArrow.Checked
+        frmLn.Dispose()
         Refresh()
     End Sub
 
@@ -535,7 +536,7 @@ Public Class PLine
             ''----------------------------------------
             For i = 0 To m_regions.Length - 1 Step 1
                 If Not (m_regions(i) Is Nothing) Then
-                    reg1.Union(m_regions(i).Clone)
+                    reg1.Union(m_regions(i))
                 End If
             Next i
 
@@ -623,6 +624,7 @@ Public Class PLine
         Dim path As New GraphicsPath(vLines, types)
 
         Dim reg As New Region(path)
+        path.Dispose()
 
         path = New GraphicsPath()
 
@@ -631,6 +633,7 @@ Public Class PLine
         path.AddEllipse(endPoint.X - endPointRadius, endPoint.Y - endPointRadius, 2 * endPointRadius, 2 * endPointRadius)
 
         reg.Union(New Region(path))
+        path.Dispose()
 
         Return reg
 
@@ -852,7 +855,7 @@ Public Class PLine
             For k = 0 To m_points.Length - 2 Step 1
                 ' Only the last segment may get the arrow cap. Earlier ones are drawn flat.
                 If k = m_points.Length - 2 Then
-                    If m_showArrowAnchor Then PenStyle.EndCap = LineCap.ArrowAnchor
+                    PenStyle.EndCap = If(m_showArrowAnchor, LineCap.ArrowAnchor, LineCap.Flat)
                 Else
                     PenStyle.EndCap = LineCap.Flat
                 End If

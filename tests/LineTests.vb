@@ -22,6 +22,13 @@ Public Class LineTests
         Assert.True(line.Region.IsVisible(60, 65))
         Assert.False(line.Region.IsVisible(100, 80))
 
+        ' The last segment is painted with the arrow, then again once the arrow is turned off.
+        line.DrawToBitmap(New Bitmap(200, 100), New Rectangle(0, 0, 200, 100))
+        Assert.Equal(LineCap.ArrowAnchor, line.PenStyle.EndCap)
+        line.ShowArrowAnchor = False
+        line.DrawToBitmap(New Bitmap(200, 100), New Rectangle(0, 0, 200, 100))
+        Assert.Equal(LineCap.Flat, line.PenStyle.EndCap)
+
         line.mode = PLine.Operation_Mode.Edit
         line.mnuResize_Click(Nothing, EventArgs.Empty)
         Press(line, 50, 50)
@@ -49,6 +56,7 @@ Public Class LineTests
 
         Assert.Equal(3.0F, result.Width)
         Assert.Equal(Color.Blue.ToArgb(), result.Color.ToArgb())
+        Assert.Equal(LineCap.ArrowAnchor, result.EndCap)
     End Sub
 
 End Class
