@@ -5,6 +5,8 @@ Imports System.Collections.Specialized
 Public Class PMachine
 
     Private m_origBackgroundImage As Image
+    ' Set just before the control shows an image it made from m_origBackgroundImage, which then stays.
+    Private m_keepOrigImage As Boolean
     Private WithEvents tmrResize As New Windows.Forms.Timer
     Private m_AllowIrregularShape As Boolean = True
     Private m_UserContextMenu As New Windows.Forms.ContextMenu
@@ -133,8 +135,10 @@ Public Class PMachine
             Dim inches As Double
             Dim gr As Graphics = CreateGraphics()
             inches = img.VerticalResolution / gr.DpiY
+            gr.Dispose()
 
             Dim newImg As Image = m_origBackgroundImage.GetThumbnailImage(Width, Height, Nothing, System.IntPtr.Zero)
+            m_keepOrigImage = True
             BackgroundImage = newImg
             SetRegionToBackgroundImage(True)
 
@@ -163,7 +167,7 @@ Public Class PMachine
     End Sub
 
     Public Function RestoreLastColor() As Object
-        Dim bm As Bitmap = m_origBackgroundImage.Clone
+        Dim bm As Bitmap = New Bitmap(m_origBackgroundImage, BackgroundImage.Size)
         Dim XCount As Integer
         Dim YCount As Integer
 
@@ -174,6 +178,7 @@ Public Class PMachine
                 Next
             Next
 
+            m_keepOrigImage = True
             BackgroundImage = bm
             Refresh()
 
@@ -188,7 +193,7 @@ Public Class PMachine
         'Shift the RBG values of each pixel in the Bitmap that makes up the background image of
         'this control to adjust the brightness level
 
-        Dim bm As System.Drawing.Bitmap = m_origBackgroundImage.Clone
+        Dim bm As System.Drawing.Bitmap = New Bitmap(m_origBackgroundImage, BackgroundImage.Size)
         ReDim m_ImgLastColor(bm.Width, bm.Height)
 
         Dim XCount As Int32
@@ -227,6 +232,7 @@ Public Class PMachine
             Next
         Next
 
+        m_keepOrigImage = True
         BackgroundImage = bm
         Refresh()
 
@@ -281,6 +287,7 @@ Public Class PMachine
         m_properties = PersistMe.StringProperties
         m_AllowIrregularShape = PersistMe.AllowIrregularShape
         Dim newImg As Image = m_origBackgroundImage.GetThumbnailImage(Width, Height, Nothing, System.IntPtr.Zero)
+        m_keepOrigImage = True
         BackgroundImage = newImg
 
         Return Me
@@ -354,7 +361,7 @@ Public Class PMachine
     End Sub
 
     Private Sub PMachine_BackgroundImageChanged(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.BackgroundImageChanged
-        m_origBackgroundImage = BackgroundImage
+        If m_keepOrigImage Then m_keepOrigImage = False Else m_origBackgroundImage = BackgroundImage
         SetRegionToBackgroundImage(True)
     End Sub
 

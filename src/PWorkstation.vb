@@ -79,9 +79,11 @@ Public Class PWorkstation
 
     ''' <summary>
     ''' Source image for resize thumbnails and tinting. It is replaced each time BackgroundImage
-    ''' changes.
+    ''' is set from outside the control.
     ''' </summary>
     Private m_origBackgroundImage As Image
+    ' Set just before the control shows an image it made from m_origBackgroundImage, which then stays.
+    Private m_keepOrigImage As Boolean
 
     'creates a timer that is used to control the resizing of the controls
     Private WithEvents tmrResize As New Timer
@@ -299,8 +301,10 @@ Public Class PWorkstation
             Dim ratio As Double
 
             ratio = img.VerticalResolution / graph.DpiY
+            graph.Dispose()
 
             ' Needs m_origBackgroundImage to be set.
+            m_keepOrigImage = True
             Me.BackgroundImage = m_origBackgroundImage.GetThumbnailImage(Me.Width, Me.Height, Nothing, IntPtr.Zero)
 
             SetRegionToBackgroundImage(True)
@@ -417,6 +421,7 @@ Public Class PWorkstation
         ' Size is restored first so the thumbnail matches it. m_origBackgroundImage must already
         ' be set, so this loads into an existing control rather than building one.
         img = m_origBackgroundImage.GetThumbnailImage(Me.Width, Me.Height, Nothing, IntPtr.Zero)
+        m_keepOrigImage = True
         Me.BackgroundImage = img
 
         Return Me
@@ -504,9 +509,9 @@ Public Class PWorkstation
 
     ' Set the background image
     Private Sub PWorkstation_BackgroundImageChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.BackgroundImageChanged
-        ' Every assignment, including thumbnails and tinted images, becomes the new original. The
-        ' next resize or ShiftColor starts from the image shown at that moment.
-        Me.m_origBackgroundImage = Me.BackgroundImage
+        ' An image set from outside becomes the new original. Thumbnails and tinted images made
+        ' from it leave it as it is, so each resize or ShiftColor starts again from it.
+        If m_keepOrigImage Then m_keepOrigImage = False Else Me.m_origBackgroundImage = Me.BackgroundImage
         Me.SetRegionToBackgroundImage(True)
 
     End Sub
@@ -548,8 +553,8 @@ Public Class PWorkstation
     ''' </summary>
     Public Function RestoreLastColor()
 
-        ' The clone is converted to Bitmap, so the original must be a Bitmap.
-        Dim img As Bitmap = m_origBackgroundImage.Clone()
+        ' The original is redrawn at the size of the image shown.
+        Dim img As Bitmap = New Bitmap(m_origBackgroundImage, Me.BackgroundImage.Size)
 
         Try
 
@@ -565,6 +570,7 @@ Public Class PWorkstation
 
             Next
 
+            m_keepOrigImage = True
             Me.BackgroundImage = img
             Me.Refresh()
 
@@ -589,7 +595,7 @@ Public Class PWorkstation
         '' Reference the Image on which we are working
 
         Dim img As Bitmap
-        img = m_origBackgroundImage.Clone()
+        img = New Bitmap(m_origBackgroundImage, Me.BackgroundImage.Size)
 
         '' Declare the necessary variables
 
@@ -635,7 +641,8 @@ Public Class PWorkstation
 
 
 
-        ' This assignment makes the tinted image the new original and rebuilds the region.
+        ' This assignment rebuilds the region and keeps the original.
+        m_keepOrigImage = True
         Me.BackgroundImage = img
         Me.Refresh()
 

@@ -35,6 +35,7 @@ Public Class PictureTests
         station.BackgroundImage = bm
 
         station.ShiftColor(red:=100)
+        station.ShiftColor(red:=100)
         Dim tinted As Bitmap = station.BackgroundImage
         Assert.Equal(Color.FromArgb(150, 60, 70).ToArgb(), tinted.GetPixel(0, 0).ToArgb())
         Assert.Equal(Color.FromArgb(255, 60, 70).ToArgb(), tinted.GetPixel(1, 0).ToArgb())
@@ -50,14 +51,29 @@ Public Class PictureTests
         Dim canvas As New PCanvas
         Dim machine As New PMachine
         canvas.Controls.Add(machine)
+        Dim art As New Bitmap(128, 94)
+        Using g As Graphics = Graphics.FromImage(art)
+            g.Clear(Color.White)
+            g.FillRectangle(Brushes.Black, 0, 0, 64, 94)
+        End Using
+        machine.BackgroundImage = art
 
         machine.mnuResize_Click(Nothing, EventArgs.Empty)
         Assert.Equal(PMachine.Operation_Mode.Resize, machine.mode)
-        machine.Size = New Size(64, 47)
+        machine.Size = New Size(8, 6)
         Press(machine, 30, 30)
 
         Assert.Equal(PMachine.Operation_Mode.Edit, machine.mode)
-        Assert.Equal(New Size(64, 47), machine.BackgroundImage.Size)
+        Assert.Equal(New Size(8, 6), machine.BackgroundImage.Size)
+        machine.ShiftColor(blue:=1)
+        Assert.Equal(New Size(8, 6), machine.BackgroundImage.Size)
+
+        ' Growing it back starts again from the picture that was set, not from the small one.
+        machine.mnuResize_Click(Nothing, EventArgs.Empty)
+        machine.Size = New Size(128, 94)
+        Press(machine, 30, 30)
+        Dim grown As Bitmap = machine.BackgroundImage
+        Assert.Equal(Color.Black.ToArgb(), grown.GetPixel(60, 40).ToArgb())
     End Sub
 
 End Class
