@@ -87,11 +87,12 @@ Public Class PCanvas
             ' The highlight is not drawn in Paint, so any repaint erases it. Refresh clears the
             ' previous box first, and then the new one is drawn 5 pixels outside each edge.
             Me.Refresh()
-            G.DrawRectangle(New Pen(Color.Red), Selected.Left - 5, Selected.Top - 5, Selected.Width + 10, Selected.Height + 10)
+            G.DrawRectangle(Pens.Red, Selected.Left - 5, Selected.Top - 5, Selected.Width + 10, Selected.Height + 10)
             If Selected.GetType Is GetType(PTextBox) Then
                 G.FillRectangle(Brushes.Red, Selected.Left - 5, Selected.Top - 5, Selected.Width + 10, Selected.Height + 10)
             End If
         End If
+        G.Dispose()
 
     End Sub
 #End Region
@@ -114,9 +115,10 @@ Public Class PCanvas
             If tb.Text.Trim.Equals(RackingName) Then
                 Dim g As Graphics = Me.CreateGraphics
                 With tb
-                    g.DrawRectangle(New Pen(Color.Red), .Left - 5, .Top - 5, .Width + 10, .Height + 10)
+                    g.DrawRectangle(Pens.Red, .Left - 5, .Top - 5, .Width + 10, .Height + 10)
                     g.FillRectangle(Brushes.Red, .Left - 5, .Top - 5, .Width + 10, .Height + 10)
                 End With
+                g.Dispose()
             End If
         Next
     End Sub
@@ -138,11 +140,12 @@ Public Class PCanvas
         g = Me.CreateGraphics
         If Not Selected Is Nothing Then
             Me.Refresh()
-            g.DrawRectangle(New Pen(Color.SeaGreen), Selected.Left - 5, Selected.Top - 5, Selected.Width + 10, Selected.Height + 10)
+            g.DrawRectangle(Pens.SeaGreen, Selected.Left - 5, Selected.Top - 5, Selected.Width + 10, Selected.Height + 10)
             If Selected.GetType Is GetType(PTextBox) Then
                 g.FillRectangle(Brushes.Red, Selected.Left - 5, Selected.Top - 5, Selected.Width + 10, Selected.Height + 10)
             End If
         End If
+        g.Dispose()
     End Sub
 #End Region
 
@@ -284,13 +287,14 @@ Public Class PCanvas
                     ' Brings the selection to the front of its siblings before the box is drawn
                     ' around it.
                     m_SelectedChild.BringToFront() : .DrawRectangle _
-                    (New Pen(Color.SeaGreen), Selected.Left - 5, _
+                    (Pens.SeaGreen, Selected.Left - 5, _
                      Selected.Top - 5, Selected.Width + 10, _
                      Selected.Height + 10)
                     If s.GetType Is GetType(PTextBox) Then
                         .FillRectangle(Brushes.Red, Selected.Left - 5, Selected.Top - 5, Selected.Width + 10, Selected.Height + 10)
                     End If
                 End If
+                .Dispose()
             End With
 
 

@@ -63,10 +63,12 @@ Public Class PTextBox
     End Sub
     Public Shadows Sub mnuEditFont_Click(ByVal Sender As Object, ByVal e As System.EventArgs)
         Dim uiFonts As New FontDialog
+        uiFonts.Color = Me.TextBox1.ForeColor
         If uiFonts.ShowDialog() <> System.Windows.Forms.DialogResult.Cancel Then
             Me.TextBox1.Font = uiFonts.Font
             Me.TextBox1.ForeColor = uiFonts.Color
         End If
+        uiFonts.Dispose()
     End Sub
     Public Shadows Sub mnuDelete_Click(ByVal Sender As Object, ByVal e As System.EventArgs)
         RaiseEvent ControlDeleted(Me, e)
