@@ -48,23 +48,23 @@ Public Class PCanvas
     End Sub
 
     Private Sub PCanvas_DragDrop(ByVal sender As Object, ByVal e As System.Windows.Forms.DragEventArgs) Handles Me.DragDrop
-        Dim cc As Object = Nothing
+        Dim dragged As Object = Nothing
         If e.Data.GetDataPresent(GetType(PMachine)) Then
-            cc = CType(e.Data.GetData(GetType(PMachine)), PMachine)
+            dragged = CType(e.Data.GetData(GetType(PMachine)), PMachine)
         ElseIf e.Data.GetDataPresent(GetType(PWorkstation)) Then
-            cc = CType(e.Data.GetData(GetType(PWorkstation)), PWorkstation)
+            dragged = CType(e.Data.GetData(GetType(PWorkstation)), PWorkstation)
         ElseIf e.Data.GetDataPresent(GetType(PTextBox)) Then
-            cc = CType(e.Data.GetData(GetType(PTextBox)), PTextBox)
+            dragged = CType(e.Data.GetData(GetType(PTextBox)), PTextBox)
         ElseIf e.Data.GetDataPresent(GetType(PLine)) Then
-            cc = CType(e.Data.GetData(GetType(PLine)), PLine)
+            dragged = CType(e.Data.GetData(GetType(PLine)), PLine)
         ElseIf e.Data.GetDataPresent(GetType(PPictureBox)) Then
-            cc = CType(e.Data.GetData(GetType(PPictureBox)), PPictureBox)
+            dragged = CType(e.Data.GetData(GetType(PPictureBox)), PPictureBox)
         End If
 
         ' The effect is compared exactly. A copy places a new control and wires its handlers,
         ' while a move only changes the location of the dragged control.
         If e.AllowedEffect = DragDropEffects.Copy Then
-            Dim c As Object = cc.copy
+            Dim c As Object = dragged.copy
             Me.Controls.Add(c)
             AddHandler CType(c, UserControl).Enter, _
                              New System.EventHandler(AddressOf Me.ChildControl_Enter)
@@ -75,11 +75,11 @@ Public Class PCanvas
             ' e.X and e.Y are screen coordinates. Subtracting the point where the control was
             ' grabbed keeps it under the cursor at that same spot. For example, a drop at (500,
             ' 300) with a grab at (10, 4) gives PointToClient(490, 296).
-            c.location = Me.PointToClient(New Point(e.X - cc.getLeftMouseDownPos.x, e.Y - cc.getLeftMouseDownPos.y))
+            c.location = Me.PointToClient(New Point(e.X - dragged.getLeftMouseDownPos.x, e.Y - dragged.getLeftMouseDownPos.y))
             Me.Selected = CType(c, Control)
         ElseIf e.AllowedEffect = DragDropEffects.Move Then
-            cc.location = Me.PointToClient(New Point(e.X - cc.getLeftMouseDownPos.x, e.Y - cc.getLeftMouseDownPos.y))
-            Me.Selected = CType(cc, Control)
+            dragged.location = Me.PointToClient(New Point(e.X - dragged.getLeftMouseDownPos.x, e.Y - dragged.getLeftMouseDownPos.y))
+            Me.Selected = CType(dragged, Control)
         End If
 
         Dim G As Graphics = Me.CreateGraphics
@@ -158,15 +158,15 @@ Public Class PCanvas
     ''' machine's bytes start at offset 0 after the header and the text box's at offset 120.
     ''' </summary>
     Public Function Serialize() As MemoryStream
-        Dim tx As New MemoryStream
-        Dim ty As New MemoryStream
-        Dim tz As New MemoryStream
+        Dim header As New MemoryStream
+        Dim body As New MemoryStream
+        Dim result As New MemoryStream
         Dim str As String
         Dim encoder As New ASCIIEncoding
         str = "<chronos><CPM><PCanvasHeader>"
         ' ASCIIEncoding gives one byte per character, so the string length is also the byte count
         ' written.
-        tx.Write(encoder.GetBytes(str), 0, str.Length)
+        header.Write(encoder.GetBytes(str), 0, str.Length)
 
 
         Dim c As Object
@@ -177,26 +177,26 @@ Public Class PCanvas
             tmp = New MemoryStream
             If TypeOf c Is PMachine Or TypeOf c Is PWorkstation Or TypeOf c Is PTextBox Or TypeOf c Is PLine Or TypeOf c Is PPictureBox Then
                 c.serialize(tmp)
-                ty.Write(tmp.ToArray(), 0, CInt(tmp.Length))
+                body.Write(tmp.ToArray(), 0, CInt(tmp.Length))
                 str = "<" & c.GetType.ToString & ">"
-                tx.Write(encoder.GetBytes(str), 0, str.Length)
-                tx.Write(encoder.GetBytes(tmp.Length.ToString()), 0, tmp.Length.ToString.Length)
+                header.Write(encoder.GetBytes(str), 0, str.Length)
+                header.Write(encoder.GetBytes(tmp.Length.ToString()), 0, tmp.Length.ToString.Length)
                 strTmp = "</" & c.GetType.ToString & ">"
-                tx.Write(encoder.GetBytes(strTmp), 0, strTmp.Length)
+                header.Write(encoder.GetBytes(strTmp), 0, strTmp.Length)
             End If
         Next
 
         strTmp = "</PCanvasHeader></CPM></chronos>"
-        tx.Write(encoder.GetBytes(strTmp), 0, strTmp.Length)
+        header.Write(encoder.GetBytes(strTmp), 0, strTmp.Length)
 
         ' The header must come before the data because Deserialize splits the stream at the
         ' closing header tag.
-        tz.Write(tx.ToArray(), 0, CInt(tx.Length))
+        result.Write(header.ToArray(), 0, CInt(header.Length))
 
-        tz.Write(ty.ToArray(), 0, CInt(ty.Length))
+        result.Write(body.ToArray(), 0, CInt(body.Length))
 
         ' The returned stream's position is at its end.
-        Return tz
+        Return result
     End Function
 
     ''' <summary>
@@ -205,20 +205,20 @@ Public Class PCanvas
     ''' ones, and the same canvas is returned.
     ''' </summary>
     Public Function Deserialize(ByRef input As MemoryStream) As PCanvas
-        Dim str As String, encoder As New ASCIIEncoding, tmp As New MemoryStream, strTmp As String
-        Dim byteTmp(CInt(input.Length)) As Byte, t As Integer, o As Object, memTmp As MemoryStream
+        Dim str As String, encoder As New ASCIIEncoding, body As New MemoryStream, strTmp As String
+        Dim byteTmp(CInt(input.Length)) As Byte, headerEnd As Integer, o As Object, memTmp As MemoryStream
         input.Read(byteTmp, 0, CInt(input.Length))
         str = encoder.GetString(byteTmp)
 
         strTmp = "</PCanvasHeader></CPM></chronos>"
 
-        t = str.IndexOf(strTmp)
+        headerEnd = str.IndexOf(strTmp)
 
         ' Keeps only the header text, up to and including the closing tag. Everything after it is
         ' control data.
-        str = str.Substring(0, t + strTmp.Length)
+        str = str.Substring(0, headerEnd + strTmp.Length)
 
-        tmp.Write(byteTmp, CInt(t + strTmp.Length), CInt(byteTmp.Length - (t + strTmp.Length)))
+        body.Write(byteTmp, CInt(headerEnd + strTmp.Length), CInt(byteTmp.Length - (headerEnd + strTmp.Length)))
 
         Dim doc As New XmlDocument
         ' Turns off resolving of external resources while the header is parsed.
@@ -227,14 +227,14 @@ Public Class PCanvas
 
         Dim tmpNode As XmlNode
         Dim xmlHName As XmlNode = doc.SelectSingleNode("chronos/CPM/PCanvasHeader")
-        Dim tmpNum As Integer = 0
+        Dim offset As Integer = 0
 
-        ' Each header element's text is the byte length of one control's data. tmpNum keeps a
-        ' running offset, so the elements must stay in the same order as the data.
+        ' Each header element's text is the byte length of one control's data. offset runs on
+        ' through the data, so the elements must stay in the same order as the data.
         For Each tmpNode In xmlHName
             memTmp = New MemoryStream
-            memTmp.Write(tmp.ToArray, tmpNum, CInt(tmpNode.InnerXml))
-            tmpNum = tmpNum + CInt(tmpNode.InnerXml)
+            memTmp.Write(body.ToArray, offset, CInt(tmpNode.InnerXml))
+            offset = offset + CInt(tmpNode.InnerXml)
             o = Nothing
             If tmpNode.OuterXml.IndexOf(GetType(PWorkstation).FullName) <> -1 Then
                 o = New PWorkstation

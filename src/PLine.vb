@@ -83,13 +83,13 @@ Public Class PLine
         Public Overloads Overrides Function EditValue(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal provider As System.IServiceProvider, ByVal value As Object) As Object
             ' value is typed Object, so these members bind late at run time. The returned pen goes
             ' back to the property grid, which assigns it through PenStyle.
-            Dim pen As Integer = value.Width
+            Dim width As Integer = value.Width
             Dim col As Color = value.Color
             Dim endcap As Boolean = value.endcap
-            Dim newpen As Pen = FrmLinePenDialog.Execute(pen, col, endcap)
+            Dim newpen As Pen = FrmLinePenDialog.Execute(width, col, endcap)
             newpen.EndCap = If(endcap, LineCap.ArrowAnchor, LineCap.Flat)
             value.Color = col
-            value.Width = pen
+            value.Width = width
             value = newpen
             Return value
         End Function
@@ -562,12 +562,12 @@ Public Class PLine
 
         If Not Me.Parent Is Nothing Then
 
-            Dim bmpParent As Control = Parent
+            Dim parentControl As Control = Parent
 
             ' Size follows the mouse in parent coordinates plus 5 pixels. For example, Left 100
             ' and mouse X 160 give Width 65.
-            Me.Width = bmpParent.PointToClient(Control.MousePosition).X - Me.Left + 5
-            Me.Height = bmpParent.PointToClient(Control.MousePosition).Y - Me.Top + 5
+            Me.Width = parentControl.PointToClient(Control.MousePosition).X - Me.Left + 5
+            Me.Height = parentControl.PointToClient(Control.MousePosition).Y - Me.Top + 5
 
             ' The region reaches 5 pixels past the new width and height.
             Me.Region = New Region(New Rectangle(0, 0, Me.Width + 5, Me.Height + 5))

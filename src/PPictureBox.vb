@@ -152,43 +152,43 @@ Public Class PPictureBox
     End Function
     Public Function Serialize(ByVal output As System.IO.Stream) As System.IO.Stream
         Dim s As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-        Dim m_persistMe As New CDataToPersist
+        Dim persistMe As New CDataToPersist
 
         ' the only data that needs to be persisted is the location, size, font, backcolor,
         ' buttontext, and name
-        m_persistMe.Name = Name
-        m_persistMe.Width = Width
-        m_persistMe.Height = Height
-        m_persistMe.Left = Left
-        m_persistMe.Top = Top
-        m_persistMe.BackColor = PictureBox1.BackColor
-        m_persistMe.ForeColor = PictureBox1.ForeColor
-        m_persistMe.BorderStyle = PictureBox1.BorderStyle
-        m_persistMe.Font = PictureBox1.Font
-        m_persistMe.Text = PictureBox1.Text
-        m_persistMe.StringProperties = m_properties
+        persistMe.Name = Name
+        persistMe.Width = Width
+        persistMe.Height = Height
+        persistMe.Left = Left
+        persistMe.Top = Top
+        persistMe.BackColor = PictureBox1.BackColor
+        persistMe.ForeColor = PictureBox1.ForeColor
+        persistMe.BorderStyle = PictureBox1.BorderStyle
+        persistMe.Font = PictureBox1.Font
+        persistMe.Text = PictureBox1.Text
+        persistMe.StringProperties = m_properties
 
-        s.Serialize(output, m_persistMe)
+        s.Serialize(output, persistMe)
 
         Return output
     End Function
 
     Public Function Deserialize(ByVal input As System.IO.Stream) As PPictureBox
         Dim s As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-        Dim m_persistMe As New CDataToPersist
+        Dim persistMe As New CDataToPersist
 
-        m_persistMe = s.Deserialize(input)
-        Name = m_persistMe.Name
-        Width = m_persistMe.Width
-        Height = m_persistMe.Height
-        Left = m_persistMe.Left
-        Top = m_persistMe.Top
-        PictureBox1.BackColor = m_persistMe.BackColor
-        PictureBox1.ForeColor = m_persistMe.ForeColor
-        PictureBox1.BorderStyle = m_persistMe.BorderStyle
-        PictureBox1.Font = m_persistMe.Font
-        PictureBox1.Text = m_persistMe.Text
-        m_properties = m_persistMe.StringProperties
+        persistMe = s.Deserialize(input)
+        Name = persistMe.Name
+        Width = persistMe.Width
+        Height = persistMe.Height
+        Left = persistMe.Left
+        Top = persistMe.Top
+        PictureBox1.BackColor = persistMe.BackColor
+        PictureBox1.ForeColor = persistMe.ForeColor
+        PictureBox1.BorderStyle = persistMe.BorderStyle
+        PictureBox1.Font = persistMe.Font
+        PictureBox1.Text = persistMe.Text
+        m_properties = persistMe.StringProperties
         Return Me
     End Function
 
@@ -258,7 +258,7 @@ Public Class PPictureBox
         End If
     End Sub
 
-    Private Sub TextBox1_MouseDown(ByVal sender As Object, ByVal e As Windows.Forms.MouseEventArgs)
+    Private Sub PictureBox1_MouseDown(ByVal sender As Object, ByVal e As Windows.Forms.MouseEventArgs)
 
         If (e.Button = Windows.Forms.MouseButtons.Left) And (mode = Operation_Mode.Resize) Then
             mode = m_prevModes.Pop()

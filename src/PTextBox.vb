@@ -36,19 +36,19 @@ Public Class PTextBox
         Me.ContextMenu = New ContextMenu
         With Me.ContextMenu.MenuItems
             If m_mode = Operation_Mode.Edit Then
-                Dim mnuItem1 As MenuItem = .Add("Edit Font")
+                Dim mnuEditFont As MenuItem = .Add("Edit Font")
                 .Add("-")
-                Dim mnuItem2 As MenuItem = .Add("Delete")
+                Dim mnuDelete As MenuItem = .Add("Delete")
                 .Add("-")
-                Dim mnuItem3 As MenuItem = .Add("Bring To Front")
-                Dim mnuItem6 As MenuItem = .Add("Send To Back")
+                Dim mnuBringToFront As MenuItem = .Add("Bring To Front")
+                Dim mnuSendToBack As MenuItem = .Add("Send To Back")
                 .Add("-")
-                Dim mnuItem4 As MenuItem = .Add("Resize")
-                AddHandler mnuItem1.Click, AddressOf mnuEditFont_Click
-                AddHandler mnuItem2.Click, AddressOf mnuDelete_Click
-                AddHandler mnuItem3.Click, AddressOf mnuBringToFront_Click
-                AddHandler mnuItem6.Click, AddressOf mnuSendToBack_Click
-                AddHandler mnuItem4.Click, AddressOf mnuResize_Click
+                Dim mnuResize As MenuItem = .Add("Resize")
+                AddHandler mnuEditFont.Click, AddressOf mnuEditFont_Click
+                AddHandler mnuDelete.Click, AddressOf mnuDelete_Click
+                AddHandler mnuBringToFront.Click, AddressOf mnuBringToFront_Click
+                AddHandler mnuSendToBack.Click, AddressOf mnuSendToBack_Click
+                AddHandler mnuResize.Click, AddressOf mnuResize_Click
             End If
         End With
         If Not (m_UserContextMenu Is Nothing) And m_UserContextMenu.MenuItems.Count > 0 Then

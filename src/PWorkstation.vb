@@ -275,7 +275,7 @@ Public Class PWorkstation
 
     End Function
 
-    Private Sub PMachine_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub PWorkstation_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles MyBase.MouseDown
 
         ' A double click consumes the mouse down, so it neither drags nor ends a resize.
         If IsDoubleClick() Then Exit Sub ' The purpose of this one line is to change .Forms.Control without double-click event
@@ -360,23 +360,23 @@ Public Class PWorkstation
         ' The copy gets the image, size, shape flag and user menu items, but not the name,
         ' location, string properties or mode. Its shown menu stays empty until AddContextMenu
         ' runs again, for example when it is placed on a PCanvas.
-        Dim machineCopy As New PWorkstation
+        Dim workstationCopy As New PWorkstation
         ' The same Image object is shared, and this assignment makes it the copy's original image
         ' and region source.
-        machineCopy.BackgroundImage = Me.BackgroundImage
-        machineCopy.Size = Me.Size
-        machineCopy.AllowIrregularShape = Me.AllowIrregularShape
+        workstationCopy.BackgroundImage = Me.BackgroundImage
+        workstationCopy.Size = Me.Size
+        workstationCopy.AllowIrregularShape = Me.AllowIrregularShape
 
         'Copy the user context menu
 
         If Not (m_UserContextMenu Is Nothing) Then
             Dim mnui As MenuItem
-            machineCopy.m_UserContextMenu = New ContextMenu
+            workstationCopy.m_UserContextMenu = New ContextMenu
             For Each mnui In Me.m_UserContextMenu.MenuItems
-                machineCopy.m_UserContextMenu.MenuItems.Add(mnui.CloneMenu())
+                workstationCopy.m_UserContextMenu.MenuItems.Add(mnui.CloneMenu())
             Next
         End If
-        Return machineCopy
+        Return workstationCopy
     End Function
 
     ' Implements a serilization interface to save the object in 
@@ -766,14 +766,14 @@ Public Class WorkStationCollection
         MyBase.OnClear()
         Dim temp As PWorkstation
         'remove all elements from the canvas also
-        Dim machinesToRemove As New WorkStationCollection
+        Dim workstationsToRemove As New WorkStationCollection
         For Each temp In Me
             If TypeOf temp.Parent Is PCanvas Then
                 'shouldn't remove it here itself since it modifies the base collection itself
-                machinesToRemove.Add(temp)
+                workstationsToRemove.Add(temp)
             End If
         Next
-        For Each temp In machinesToRemove
+        For Each temp In workstationsToRemove
             CType(temp.Parent, PCanvas).Controls.Remove(temp)
         Next
     End Sub
