@@ -218,7 +218,7 @@ Public Class PCanvas
         ' control data.
         str = str.Substring(0, headerEnd + strTmp.Length)
 
-        body.Write(byteTmp, CInt(headerEnd + strTmp.Length), CInt(byteTmp.Length - (headerEnd + strTmp.Length)))
+        body.Write(byteTmp, headerEnd + strTmp.Length, byteTmp.Length - (headerEnd + strTmp.Length))
 
         Dim doc As New XmlDocument
         ' Turns off resolving of external resources while the header is parsed.

@@ -134,22 +134,6 @@ Public Class PLine
         Set(ByVal Value As Point)
 
             m_points(0) = Value
-            Dim path As New GraphicsPath
-
-            Dim left As Integer
-            Dim top As Integer
-
-            If Origin.X < 5 Then
-                left = 0
-            Else
-                left = Origin.X - 5
-            End If
-
-            If Origin.Y < 5 Then
-                top = 0
-            Else
-                top = Origin.Y - 5
-            End If
         End Set
     End Property
 #End Region
@@ -709,7 +693,7 @@ Public Class PLine
         ' BindToType.
         b.Binder = New CDataBinder()
 
-        Dim data As CDataToPersist = New PLine.CDataToPersist
+        Dim data As CDataToPersist
 
         data = CType(b.Deserialize(input), PLine.CDataToPersist)
 

@@ -131,12 +131,6 @@ Public Class PMachine
 
             mode = m_prevModes.Pop()
 
-            Dim img As Image = BackgroundImage
-            Dim inches As Double
-            Dim gr As Graphics = CreateGraphics()
-            inches = img.VerticalResolution / gr.DpiY
-            gr.Dispose()
-
             Dim newImg As Image = m_origBackgroundImage.GetThumbnailImage(Width, Height, Nothing, System.IntPtr.Zero)
             m_keepOrigImage = True
             BackgroundImage = newImg
@@ -277,7 +271,7 @@ Public Class PMachine
 
     Public Function Deserialize(ByVal input As Stream) As PMachine
         Dim s As New Formatters.Binary.BinaryFormatter
-        Dim PersistMe As New CDataToPersist
+        Dim PersistMe As CDataToPersist
 
         PersistMe = s.Deserialize(input)
         Name = PersistMe.Name

@@ -175,7 +175,7 @@ Public Class PPictureBox
 
     Public Function Deserialize(ByVal input As System.IO.Stream) As PPictureBox
         Dim s As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
-        Dim persistMe As New CDataToPersist
+        Dim persistMe As CDataToPersist
 
         persistMe = s.Deserialize(input)
         Name = persistMe.Name

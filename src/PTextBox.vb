@@ -189,7 +189,7 @@ Public Class PTextBox
     End Function
     Public Function Deserialize(ByVal input As System.IO.Stream) As PTextBox
         Dim dd As New BinaryFormatter
-        Dim data As New CDataToPersist
+        Dim data As CDataToPersist
         data = CType(dd.Deserialize(input), CDataToPersist)
         Me.Name = data.Name
         Me.Width = data.Width

@@ -284,8 +284,6 @@ Public Class PWorkstation
         If e.Button = MouseButtons.Left And mode = Operation_Mode.Resize Then
             ' A left click in Resize mode ends resizing. The timer stops, the previous mode is
             ' restored, and the image is rescaled to the final size.
-            Dim img As Image
-            Dim graph As Graphics
             ' stop calling the timer objects tick event at some interval
             tmrResize.Stop()
             'restore the previous mode
@@ -294,14 +292,6 @@ Public Class PWorkstation
 
             mode = m_prevModes.Pop
 
-
-            img = Me.BackgroundImage
-            graph = Me.CreateGraphics()
-
-            Dim ratio As Double
-
-            ratio = img.VerticalResolution / graph.DpiY
-            graph.Dispose()
 
             ' Needs m_origBackgroundImage to be set.
             m_keepOrigImage = True
@@ -401,13 +391,13 @@ Public Class PWorkstation
 
     End Function
 
-    'Implement a deserialization function that shall create and return a pmachine object
+    'Loads this workstation from the stream and returns it
     Public Function Deserialize(ByVal input As Stream) As PWorkstation
         Dim formatter As New BinaryFormatter
         ' The binder rejects any type outside its list.
         formatter.Binder = New PersistedDataBinder
-        ' Create a struct variable to copy the data to be persisted
-        Dim DTP As New CDataToPersist
+        ' Holds the persisted data read from the stream
+        Dim DTP As CDataToPersist
         ' A stream whose root is a different allowed type fails here with an InvalidCastException.
         DTP = formatter.Deserialize(input)
         Me.Name = DTP.Name
