@@ -226,12 +226,12 @@ Public Class PCanvas
         doc.LoadXml(str)
 
         Dim tmpNode As XmlNode
-        Dim xmlHName As XmlNode = doc.SelectSingleNode("chronos/CPM/PCanvasHeader")
+        Dim headerNode As XmlNode = doc.SelectSingleNode("chronos/CPM/PCanvasHeader")
         Dim offset As Integer = 0
 
         ' Each header element's text is the byte length of one control's data. offset runs on
         ' through the data, so the elements must stay in the same order as the data.
-        For Each tmpNode In xmlHName
+        For Each tmpNode In headerNode
             memTmp = New MemoryStream
             memTmp.Write(body.ToArray, offset, CInt(tmpNode.InnerXml))
             offset = offset + CInt(tmpNode.InnerXml)
