@@ -161,7 +161,7 @@ Public Class PMachine
     End Sub
 
     Public Function RestoreLastColor() As Object
-        Dim bm As Bitmap = New Bitmap(m_origBackgroundImage, BackgroundImage.Size)
+        Dim bm As Bitmap = New Bitmap(BackgroundImage.Width, BackgroundImage.Height)
         Dim XCount As Integer
         Dim YCount As Integer
 

@@ -543,8 +543,8 @@ Public Class PWorkstation
     ''' </summary>
     Public Function RestoreLastColor()
 
-        ' The original is redrawn at the size of the image shown.
-        Dim img As Bitmap = New Bitmap(m_origBackgroundImage, Me.BackgroundImage.Size)
+        ' A blank image of the size shown, since every pixel is set from the saved colours.
+        Dim img As Bitmap = New Bitmap(Me.BackgroundImage.Width, Me.BackgroundImage.Height)
 
         Try
 
